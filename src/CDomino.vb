@@ -1249,6 +1249,43 @@ Imports System.Windows.Forms
 	End Sub
 
 	''' <summary>
+	''' Picks the domino up: keeps where it was grabbed, and marks it held and moving
+	''' </summary>
+	''' <param name="e">Mouse position on the owner form</param>
+	''' <remarks></remarks>
+	Public Sub MouseDown(ByVal e As MouseEventArgs)
+		mOrigin = New Point(e.X - mLeft, e.Y - mTop)
+		mMouseIsDown = True
+		mIsMoving = True
+		DrawDomino()
+		RaiseEvent Moving()
+	End Sub
+
+	''' <summary>
+	''' Drags the held domino with the mouse, keeping the grab offset
+	''' </summary>
+	''' <param name="e">Mouse position on the owner form</param>
+	''' <remarks></remarks>
+	Public Sub MouseMove(ByVal e As MouseEventArgs)
+		If Not mMouseIsDown Then Exit Sub
+		Left = e.X - mOrigin.X
+		Top = e.Y - mOrigin.Y
+	End Sub
+
+	''' <summary>
+	''' Drops the domino and lets it slide to its NewLocation, which may be the one it already had
+	''' </summary>
+	''' <param name="e">Mouse position on the owner form</param>
+	''' <remarks></remarks>
+	Public Sub MouseUp(ByVal e As MouseEventArgs)
+		mMouseIsDown = False
+		mIsMoving = False
+		DrawDomino()
+		RaiseEvent Moving()
+		AnimateEvent.Set()
+	End Sub
+
+	''' <summary>
 	''' Determines if a position contains the domino
 	''' </summary>
 	''' <param name="x">position x</param>

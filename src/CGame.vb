@@ -598,7 +598,7 @@ Public Class CGame
                 ' The loop ends only when PlayDomino takes the tile out of the hand. A For Each
                 ' would not survive the hand changing under it.
                 While p.Dominos.Count > 0
-                    p.PlayDomino(p.Dominos(0))
+                    p.PlayDomino((p.Dominos(0)))
                 End While
             Next
 

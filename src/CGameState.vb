@@ -902,24 +902,24 @@ Public Class CGameState
             If mValidMoveLeft = mValidMoveRight AndAlso Not Me.LastPlayedDomino.IsDouble Then
                 If Me.CanAddBonus(mGameFormat.CapicuaPoints, CPlayer.ScoreData.BonusTypes.Capicua) Then
                     CurrentPlayer.AddScore(mGameFormat.CapicuaPoints, CPlayer.ScoreData.BonusTypes.Capicua)
-                    If Not isSimulation Then CurrentPlayer.Message = "Gana " & CStr(CurrentPlayer.Item(-1)) & " puntos" & vbCrLf & " más " & Me.mGameFormat.CapicuaPoints.ToString & " de capicua!"
+                    If Not isSimulation Then CurrentPlayer.Message = "Gana " & CStr(CurrentPlayer.ScoreNormalOnRound(-1)) & " puntos" & vbCrLf & " más " & Me.mGameFormat.CapicuaPoints.ToString & " de capicua!"
                     CheckTurnState = TurnStates.WinCapicua
                 Else
-                    If Not isSimulation Then CurrentPlayer.Message = "Gana " & CStr(CurrentPlayer.Item(-1)) & " puntos" & vbCrLf & " pero los " & Me.mGameFormat.CapicuaPoints.ToString & " puntos " & vbCrLf & "de capicua no caben"
+                    If Not isSimulation Then CurrentPlayer.Message = "Gana " & CStr(CurrentPlayer.ScoreNormalOnRound(-1)) & " puntos" & vbCrLf & " pero los " & Me.mGameFormat.CapicuaPoints.ToString & " puntos " & vbCrLf & "de capicua no caben"
                     CheckTurnState = TurnStates.WinNormal
                 End If
             ElseIf Me.LastPlayedDomino.IsDouble Then
                 ' add a bonus for winning 
                 If mGameFormat.WinWithDoublePoints > 0 AndAlso Me.CanAddBonus(mGameFormat.WinWithDoublePoints, CPlayer.ScoreData.BonusTypes.WinDouble) Then
                     CurrentPlayer.AddScore(mGameFormat.WinWithDoublePoints, CPlayer.ScoreData.BonusTypes.WinDouble)
-                    If Not isSimulation Then CurrentPlayer.Message = "Gana " & CStr(CurrentPlayer.Item(-1)) & " puntos" & vbCrLf & " más " & Me.mGameFormat.WinWithDoublePoints.ToString & " puntos " & vbCrLf & "por dominar con un doble"
+                    If Not isSimulation Then CurrentPlayer.Message = "Gana " & CStr(CurrentPlayer.ScoreNormalOnRound(-1)) & " puntos" & vbCrLf & " más " & Me.mGameFormat.WinWithDoublePoints.ToString & " puntos " & vbCrLf & "por dominar con un doble"
                     CheckTurnState = TurnStates.WinCapicua
                 Else
-                    If Not isSimulation Then CurrentPlayer.Message = "Gana " & CStr(CurrentPlayer.Item(-1)) & " puntos!"
+                    If Not isSimulation Then CurrentPlayer.Message = "Gana " & CStr(CurrentPlayer.ScoreNormalOnRound(-1)) & " puntos!"
                     CheckTurnState = TurnStates.WinNormal
                 End If
             Else
-                If Not isSimulation Then CurrentPlayer.Message = "Gana " & CStr(CurrentPlayer.Item(-1)) & " puntos!"
+                If Not isSimulation Then CurrentPlayer.Message = "Gana " & CStr(CurrentPlayer.ScoreNormalOnRound(-1)) & " puntos!"
                 CheckTurnState = TurnStates.WinNormal
             End If
         ElseIf mPlayedDominos.Count = 1 Then
@@ -1013,14 +1013,14 @@ Public Class CGameState
                 If (P1Points) <= (P2Points) Then
                     Me.AddPlayersPoints(Me.mCurrentPlayerIndex)
                     If Not isSimulation Then
-                        CurrentPlayer.Message = "Cerrado y" & vbCrLf & "gana " & CStr(CurrentPlayer.Item(-1)) & " puntos!"
+                        CurrentPlayer.Message = "Cerrado y" & vbCrLf & "gana " & CStr(CurrentPlayer.ScoreNormalOnRound(-1)) & " puntos!"
                         NextPlayer.Message = "Pierde por" & vbCrLf & (P2Points - P1Points).ToString & " puntos"
                     End If
                     CheckTurnState = TurnStates.ClosedAndWon
                 Else
                     Me.AddPlayersPoints(Me.NextPlayerIndex)
                     If Not isSimulation Then
-                        NextPlayer.Message = "Gana " & CStr(NextPlayer.Item(-1)) & " puntos!"
+                        NextPlayer.Message = "Gana " & CStr(NextPlayer.ScoreNormalOnRound(-1)) & " puntos!"
                         CurrentPlayer.Message = "Cerrado y " & vbCrLf & "pierde por" & vbCrLf & (P1Points - P2Points).ToString & " puntos"
                     End If
                     CheckTurnState = TurnStates.ClosedAndLoose
