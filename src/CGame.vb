@@ -1892,6 +1892,9 @@ StartAgain:
         End Get
         Set(ByVal value As Image)
             mDominoBackImage = value
+            For Each d In mGameState.Dominos
+                d.BackImage = value
+            Next
         End Set
     End Property
 
