@@ -1953,6 +1953,9 @@ StartAgain:
                     RemoveHandler mOwnerForm.Resize, AddressOf Me.delPositionDominos
                     RemoveHandler mOwnerForm.Paint, AddressOf Me.delRender
 
+                    ' Players stop their message timers, whose callbacks read the form, and free
+                    ' their drawing resources while the form is still known.
+                    mGameState.Dispose()
                     mOwnerForm = Nothing
                 End If
 

@@ -455,7 +455,9 @@ Public Class CPlayer
     ''' back to offset 0.
     ''' </summary>
     Sub ZoomMessage(ByVal state As Object)
-        If mDoZoom = True Then
+        ' Ticks already queued still run after the timer is disposed; like Render, they stop once
+        ' the player is disposing, before the game drops its form.
+        If mDoZoom = True AndAlso Not mIsDisposing Then
             Select Case msgZoomDir
                 Case ZoomDirections.ZoomIn
                     If msgWidth >= msgWidthZoomIn Then
