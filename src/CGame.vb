@@ -418,6 +418,10 @@ Public Class CGame
     ''' <returns>True if the login went through</returns>
     ''' <remarks></remarks>
     Public Function LoginIntoServer(ByVal email As String, ByVal password As String) As Boolean
+        Dim user() As String = AskServer("login", "email", email, "password", password).Split(ControlChars.Tab)
+        If user.Length < 2 Then Return False
+        mLoggedUser = New RemoteUser(CInt(user(0)), user(1), -1)
+        Return True
     End Function
     ''' <summary>
     ''' Creates or updates a game on the server
@@ -426,10 +430,60 @@ Public Class CGame
     ''' <param name="isUpdating">True if updating, false if creating a game</param>
     ''' <remarks></remarks>
     Public Sub CreateUpdateRemoteGame(ByVal gameName As String, ByVal isUpdating As Boolean)
-    End Sub
-    Public Sub UpdateRoomSettingsFromServer(ByVal roomID As Integer)
+        Dim rules As String
 
+        mGameName = gameName
+        With mGameState
+            rules = String.Join(",", .MaxPoints, .OpeningPassPoints, .OpeningPassWins, .AllPassPoints, .AllPassWins, .CapicuaPoints, .CapicuaWins,
+                                .WinWithDoublePoints, .WinWithDoubleWins, CInt(.NextToPlay), CInt(.CloseGame), CInt(.CountPoints), .TeamMode)
+        End With
+        If isUpdating Then
+            AskServer("updateroom", "room", mID, "name", gameName, "rules", rules)
+        Else
+            mID = CInt(AskServer("createroom", "name", gameName, "rules", rules))
+        End If
     End Sub
+    ''' <summary>
+    ''' Reads the rules of a room into the game state, in the order that CreateUpdateRemoteGame sends them
+    ''' </summary>
+    ''' <param name="roomID">ID of the room</param>
+    ''' <remarks></remarks>
+    Public Sub UpdateRoomSettingsFromServer(ByVal roomID As Integer)
+        Dim rules() As String = AskServer("rules", "room", roomID).Split(","c)
+
+        With mGameState
+            .MaxPoints = CShort(rules(0))
+            .OpeningPassPoints = CShort(rules(1))
+            .OpeningPassWins = CBool(rules(2))
+            .AllPassPoints = CShort(rules(3))
+            .AllPassWins = CBool(rules(4))
+            .CapicuaPoints = CShort(rules(5))
+            .CapicuaWins = CBool(rules(6))
+            .WinWithDoublePoints = CShort(rules(7))
+            .WinWithDoubleWins = CBool(rules(8))
+            .NextToPlay = CInt(rules(9))
+            .CloseGame = CInt(rules(10))
+            .CountPoints = CInt(rules(11))
+            .TeamMode = CBool(rules(12))
+        End With
+    End Sub
+    ''' <summary>
+    ''' Sends a request to the game server, at the ServerUrl setting, and returns its plain-text reply
+    ''' </summary>
+    ''' <param name="command">What is asked</param>
+    ''' <param name="nameValues">Names of the request's values, each followed by its value</param>
+    ''' <remarks></remarks>
+    Private Function AskServer(ByVal command As String, ByVal ParamArray nameValues() As Object) As String
+        Dim url As String = My.Settings.ServerUrl & command & "?"
+
+        For i As Integer = 0 To nameValues.Length - 2 Step 2
+            url &= nameValues(i) & "=" & Uri.EscapeDataString(CStr(nameValues(i + 1))) & "&"
+        Next
+        Using client As New System.Net.WebClient
+            client.Encoding = System.Text.Encoding.UTF8
+            Return client.DownloadString(url)
+        End Using
+    End Function
     ''' <summary>
     ''' ID of the room, related to positions
     ''' </summary>
@@ -635,7 +689,8 @@ Public Class CGame
     ''' <remarks></remarks>
     Public ReadOnly Property IsRoomReady() As Boolean
         Get
-            Return False
+            If mGameType = GameTypes.Normal Then Return mGameState.Players.Count = 4
+            Return GetUsersOnRoom().Count = 4
         End Get
     End Property
     ''' <summary>
@@ -1643,7 +1698,13 @@ Public Class CGame
     ''' </summary>
     ''' <remarks></remarks>
     Public Function GetAvailableOnLinePlayRooms() As List(Of OnlinePlayRoom)
-        Return New List(Of OnlinePlayRoom)
+        Dim rooms As New List(Of OnlinePlayRoom)
+
+        For Each line In AskServer("rooms").Split({ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
+            Dim room() As String = line.Split(ControlChars.Tab)
+            rooms.Add(New OnlinePlayRoom(CInt(room(0)), room(1), New Date(CLng(room(2))), CInt(room(3))))
+        Next
+        Return rooms
     End Function
     ''' <summary>
     ''' Loggin into available online game
@@ -1651,7 +1712,8 @@ Public Class CGame
     ''' <param name="roomID">ID of game to login into</param>
     ''' <remarks></remarks>
     Public Sub LoginIntoRoom(ByVal roomID As Integer, Optional ByVal position As Integer = -1)
-
+        AskServer("seat", "room", roomID, "user", mLoggedUser.ID, "position", position)
+        mID = roomID
     End Sub
     ''' <summary>
     ''' Logout from current online game
@@ -1659,7 +1721,7 @@ Public Class CGame
     ''' <param name="roomID">ID of game to logout from</param>
     ''' <remarks></remarks>
     Public Sub LogoutFromRoom(ByVal roomID As Integer)
-
+        AskServer("leave", "room", roomID, "user", mLoggedUser.ID)
     End Sub
     ''' <summary>
     ''' Gets list of players in the room
@@ -1668,15 +1730,22 @@ Public Class CGame
     ''' <param name="roomID">ID of rom to inspect</param>
     ''' <remarks></remarks>
     Public Function GetUsersOnRoom(Optional ByVal roomID As Integer = -1) As List(Of RemoteUser)
-        Return New List(Of RemoteUser)
+        Dim users As New List(Of RemoteUser)
 
+        If roomID = -1 Then roomID = mID
+        ' The server lists the seated users in seat order.
+        For Each line In AskServer("users", "room", roomID).Split({ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
+            Dim user() As String = line.Split(ControlChars.Tab)
+            users.Add(New RemoteUser(CInt(user(0)), user(1), CInt(user(2))))
+        Next
+        Return users
     End Function
     ''' <summary>
     ''' Closes active room
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub CloseRoom()
-
+        AskServer("closeroom", "room", mID)
     End Sub
     ''' <summary>
     ''' Waits for the server to send us the data about what played the next player
