@@ -585,6 +585,19 @@ Public Class CGame
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub SendTurnInformationToServer(ByVal turnState As TurnStates)
+        Dim count As Integer = mGameState.PlayedDominos.Count
+        Dim play As String = "pass"
+
+        ' A seat that laid a tile this turn owns the last played tile. A seat never passes while its
+        ' own tile is the last one: the other three would have passed too, and the round be closed.
+        If count > 0 AndAlso mGameState.PlayedDominos(mGameState.LastPlayedIndex).Value = mGameState.CurrentPlayer Then
+            With mGameState.LastPlayedDomino
+                play = String.Join(",", .ID, .ScoreSide = PlaySides.Left, .GivenValue)
+            End With
+            count -= 1
+        End If
+        ' The turn is known by its round, the tiles on the table before it, and its seat.
+        AskServer("setturn", "room", mID, "round", mGameState.Round, "count", count, "seat", mGameState.CurrentPlayerIndex, "play", play)
     End Sub
     ''' <summary>
     ''' Game has achieved an stop state
@@ -698,13 +711,44 @@ Public Class CGame
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub GetPlayersDominosFromServer()
+        Dim hands() As String = WaitForServer("gethands", "room", mID, "round", mGameState.Round).Split(";"c)
+
+        ' An empty reply means that the game was disposed or terminated while waiting.
+        If hands.Length < 4 Then Exit Sub
+        With GameState
+            For Each p In .Players
+                For Each dominoID In hands(p.Index).Split(","c)
+                    GiveDomino(p, .Dominos(CInt(dominoID)))
+                Next
+                PositionDominos(p.Index)
+                p.InfoFollowsDominos = True
+            Next
+        End With
     End Sub
     ''' <summary>
     ''' Sends to the server all dominos of the players
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub SendPlayersDominosToServer()
+        Dim hands As String = String.Join(";", mGameState.Players.Select(Function(p) String.Join(",", p.Dominos.Select(Function(d) d.ID))))
+
+        AskServer("sethands", "room", mID, "round", mGameState.Round, "play", hands)
     End Sub
+    ''' <summary>
+    ''' Asks the server every ServerRefreshDelay ms until it answers, and stops asking when the game is
+    ''' terminated (doRender) or disposed (doGameLoop, which Start sets once the first hands are dealt)
+    ''' </summary>
+    ''' <returns>The reply, empty when the game stopped first</returns>
+    ''' <remarks></remarks>
+    Private Function WaitForServer(ByVal command As String, ByVal ParamArray nameValues() As Object) As String
+        Dim reply As String = AskServer(command, nameValues)
+
+        Do While reply = "" AndAlso doRender AndAlso (doGameLoop OrElse thGameLoop Is Nothing)
+            Sleep(ServerRefreshDelay)
+            reply = AskServer(command, nameValues)
+        Loop
+        Return reply
+    End Function
     ''' <summary>
     ''' Counts dominos of the losing players and shows them on screen for comfort
     ''' </summary>
@@ -843,24 +887,32 @@ Public Class CGame
             ' ends only at exactly seven tiles, so it needs seven available tiles; four players
             ' take all 28.
             If GameState.Dominos(r3).Status = CDomino.StatusConstants.IsAvailable Then
-                player.AddDomino(GameState.Dominos(r3))
-
-                ' Human tiles are face up and can be dragged. Computer tiles are face down and
-                ' fixed.
-                If player.PlayerType = CPlayer.PlayerTypes.Human Then
-                    GameState.Dominos(r3).PaintMode = CDomino.PaintModes.FaceUp
-                    GameState.Dominos(r3).CanMove = True
-                Else
-                    GameState.Dominos(r3).PaintMode = CDomino.PaintModes.FaceDown
-                    GameState.Dominos(r3).CanMove = False
-                End If
-                If player.DominosOrientation = CDomino.Orientations.VerticalValue1Top Then
-                    player.DominosOrientation = CDomino.Orientations.VerticalValue1Bottom
-                Else
-                    player.DominosOrientation = CDomino.Orientations.VerticalValue1Top
-                End If
+                GiveDomino(player, GameState.Dominos(r3))
             End If
         Loop While player.Dominos.Count() <> 7
+    End Sub
+    ''' <summary>
+    ''' Puts a domino in a player's hand
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private Sub GiveDomino(ByVal player As CPlayer, ByVal d As CDomino)
+        player.AddDomino(d)
+
+        ' Human tiles are face up and can be dragged. Computer tiles are face down and
+        ' fixed.
+        If player.PlayerType = CPlayer.PlayerTypes.Human Then
+            d.PaintMode = CDomino.PaintModes.FaceUp
+            d.CanMove = True
+        Else
+            d.PaintMode = CDomino.PaintModes.FaceDown
+            d.CanMove = False
+        End If
+        ' Switching the orientation turns every tile of the hand, the new one included.
+        If player.DominosOrientation = CDomino.Orientations.VerticalValue1Top Then
+            player.DominosOrientation = CDomino.Orientations.VerticalValue1Bottom
+        Else
+            player.DominosOrientation = CDomino.Orientations.VerticalValue1Top
+        End If
     End Sub
 
     Private mGameType As GameTypes
@@ -1752,7 +1804,19 @@ Public Class CGame
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub WaitForPlayInfoFromServer()
+        Dim play() As String = WaitForServer("getturn", "room", mID, "round", mGameState.Round, "count", mGameState.PlayedDominos.Count, "seat", mGameState.CurrentPlayerIndex).Split(","c)
 
+        Select Case play(0)
+            Case ""
+                ' The game was disposed or terminated while waiting.
+            Case "pass"
+                mGameState.CurrentPlayer.Message = "Pasa..."
+                evPlayerPlayed.Set()
+            Case Else
+                Dim d As CDomino = mGameState.CurrentPlayer.DominoID2Domino(CInt(play(0)))
+                d.GivenValue = CInt(play(2))
+                AddPlayedDomino(d, CBool(play(1)))
+        End Select
     End Sub
     ''' <summary>
     ''' Computer's turn

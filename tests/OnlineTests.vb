@@ -1,3 +1,5 @@
+Imports Seat = DominoEngine.CPlayer.PlayerTypes
+
 ''' <summary>
 ''' Online play through the stand-in server (stubs/DominoServer), run inside the test process on
 ''' the ServerUrl setting's address. Each test logs in users of its own.
@@ -85,5 +87,68 @@ Public Class OnlineTests
             Assert.False(game.LoginIntoServer("", "secret"))
             Assert.Equal("refused", game.LoggedUser.Name)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Makes the players from the room's users, in seat order: the owner's seats are its computers,
+    ''' the logged user's other seat is the human, the rest are remote.
+    ''' </summary>
+    Private Shared Sub MakePlayers(ByVal game As CGame, ByVal ownerID As Integer)
+        For Each user In game.GetUsersOnRoom()
+            Dim type As Seat = If(user.ID = ownerID, Seat.Computer, If(user.ID = game.LoggedUser.ID, Seat.Human, Seat.Remote))
+            game.GameState.CreatePlayer(user.Name & user.Position, type, 3, 0, user.ID = ownerID, user.ID, user.Position)
+        Next
+    End Sub
+
+    Private Shared Function Hands(ByVal game As CGame) As String
+        Return String.Join(" | ", game.GameState.Players.Select(Function(p) String.Join(",", p.Dominos.Select(Function(d) d.ID).OrderBy(Function(id) id))))
+    End Function
+
+    <Fact>
+    Public Sub TwoMachinesPlayTheSameGame()
+        Dim owner As TestTable = TestTable.Open(CGame.GameTypes.RemoteServer, Sub(game) Return)
+        Dim client As TestTable = TestTable.Open(CGame.GameTypes.RemoteClient, Sub(game) Return)
+        Try
+            Login(owner.Game, "owner.play@example.com")
+            owner.Game.CreateUpdateRemoteGame("Play", False)
+            For i As Integer = 1 To 3
+                owner.Game.LoginIntoRoom(owner.Game.ID)
+            Next
+            Login(client.Game, "client.play@example.com")
+            client.Game.LoginIntoRoom(owner.Game.ID)
+            Dim ownerID As Integer = owner.Game.LoggedUser.ID
+            MakePlayers(owner.Game, ownerID)
+            MakePlayers(client.Game, ownerID)
+
+            owner.StartGame()
+            client.StartGame(False)
+            Dim ownerState As CGameState = owner.Game.GameState, clientState As CGameState = client.Game.GameState
+            Assert.True(TestTable.WaitUntil(Function() clientState.Players.All(Function(p) p.Dominos.Count = 7)))
+            Assert.Equal(Hands(owner.Game), Hands(client.Game))
+
+            ' The 6-6 waits for a drag on the machine that plays its seat.
+            Dim holder As CPlayer = ownerState.Players.Single(Function(p) p.HasDomino(6, 6))
+            If holder.ID = ownerID Then
+                owner.PlayOpening()
+                client.PlayOpening()
+            Else
+                client.PlayOpening()
+                owner.PlayOpening()
+            End If
+
+            ' The client's human plays when its turn comes; both tables end up alike.
+            Dim human As CPlayer = clientState.Players.Single(Function(p) p.PlayerType = Seat.Human)
+            Assert.True(TestTable.WaitUntil(Function()
+                                                If clientState.CurrentPlayer Is human AndAlso human.HasTurn AndAlso CBool(TestTable.PrivateField(client.Game, "canStopGameLoop")) Then
+                                                    Dim fit As CDomino = human.Dominos.FirstOrDefault(Function(d) d.Value1 = clientState.ValidMoveRight OrElse d.Value2 = clientState.ValidMoveRight)
+                                                    If fit IsNot Nothing AndAlso clientState.PlayedDominos.Count = 1 Then client.DragTile(fit, TestTable.Centre(clientState.PlayedDominoRight))
+                                                    Return ownerState.PlayedDominos.Count >= 2 AndAlso ownerState.sPlayedDominos() = clientState.sPlayedDominos() AndAlso ownerState.CurrentPlayerIndex = clientState.CurrentPlayerIndex
+                                                End If
+                                                Return False
+                                            End Function, 180))
+        Finally
+            owner.CloseTable()
+            client.CloseTable()
+        End Try
     End Sub
 End Class

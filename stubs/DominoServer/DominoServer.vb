@@ -1,6 +1,7 @@
 ' A stand-in for the game server of DominoEngine's online play, not the real server: it keeps
-' users and rooms with four seats in memory, and answers the engine's plain HTTP GET requests with
-' short plain-text replies. An empty reply means no, or nothing yet. It listens on the URL given as its argument, by default the ServerUrl setting.
+' users, rooms with four seats, the hands of each round and the turns in memory, and answers the
+' engine's plain HTTP GET requests with short plain-text replies. An empty reply means no, or
+' nothing yet. It listens on the URL given as its argument, by default the ServerUrl setting.
 Imports System.Collections.Specialized
 Imports System.Net
 Imports System.Text
@@ -22,6 +23,10 @@ Public Module DominoServer
 
     Private ReadOnly users As New Dictionary(Of String, User)
     Private ReadOnly rooms As New Dictionary(Of Integer, Room)
+    ''' <summary>
+    ''' Hands by room and round, and turns by room, round, tiles on the table before the turn, and seat.
+    ''' </summary>
+    Private ReadOnly plays As New Dictionary(Of String, String)
     Private lastRoomID As Integer
 
     Public Sub Main(ByVal args() As String)
@@ -86,7 +91,16 @@ Public Module DominoServer
                 Return String.Join(vbLf, Enumerable.Range(0, 4).Where(Function(i) room.Seats(i) IsNot Nothing).Select(Function(i) String.Join(vbTab, room.Seats(i).ID, room.Seats(i).Name, i)))
             Case "closeroom"
                 rooms.Remove(CInt(request("room")))
+            Case "sethands", "setturn"
+                plays(PlayKey(command, request)) = request("play")
+            Case "gethands", "getturn"
+                Dim play As String = Nothing
+                If plays.TryGetValue(PlayKey(command, request), play) Then Return play
         End Select
         Return ""
+    End Function
+
+    Private Function PlayKey(ByVal command As String, ByVal request As NameValueCollection) As String
+        Return String.Join("/", command.Substring(3), request("room"), request("round"), request("count"), request("seat"))
     End Function
 End Module
