@@ -1643,7 +1643,8 @@ Public Class CGame
 
             If dominoMatch Then
                 ds.BackColor = Color.White
-                ' The given value is set before the tile joins the chain.
+                ' The given value is set before the tile joins the chain, from the end it joins.
+                ds.ScoreSide = IIf(addLeft, PlaySides.Left, PlaySides.Right)
                 mGameState.SetGivenValue(ds)
                 AddPlayedDomino(ds, addLeft)
                 Exit Sub

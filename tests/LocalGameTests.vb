@@ -290,4 +290,44 @@ Public Class LocalGameTests
         threads.Add(DirectCast(TestTable.PrivateField(game, "thGameLoop"), Thread))
         Assert.True(TestTable.WaitUntil(Function() threads.All(Function(t) Not t.IsAlive), 10))
     End Sub
+
+    <Fact>
+    Public Sub HumanTilePlayedOnAnEndRecordsTheValueItOpens()
+        Dim table As TestTable = TestTable.Local(Seat.Human, Seat.Computer, Seat.Computer, Seat.Computer)
+        Try
+            table.StartGame()
+            table.PlayOpening()
+            Dim gs As CGameState = table.Game.GameState
+            Dim human As CPlayer = gs.Players(0)
+            ' The human's turn, with an end below 6 that the other end does not repeat; until then
+            ' the human plays the first tile that fits.
+            Assert.True(TestTable.WaitUntil(Function()
+                                                If gs.CurrentPlayerIndex <> 0 OrElse Not human.HasTurn OrElse Not human.Dominos.Any(Function(d) Fits(d, gs)) OrElse Not table.WaitParked() Then Return False
+                                                If gs.ValidMoveLeft <> gs.ValidMoveRight AndAlso Math.Min(gs.ValidMoveLeft, gs.ValidMoveRight) < 6 Then Return True
+                                                Dim fit As CDomino = human.Dominos.First(Function(d) Fits(d, gs))
+                                                table.DragTile(fit, TestTable.Centre(If(fit.Value1 = gs.ValidMoveRight OrElse fit.Value2 = gs.ValidMoveRight, gs.PlayedDominoRight, gs.PlayedDominoLeft)))
+                                                Return False
+                                            End Function, 180))
+            Dim atLeft As Boolean = gs.ValidMoveLeft < gs.ValidMoveRight
+            Dim openEnd As Integer = If(atLeft, gs.ValidMoveLeft, gs.ValidMoveRight), otherEnd As Integer = If(atLeft, gs.ValidMoveRight, gs.ValidMoveLeft)
+
+            ' The human gets a tile that fits that end by its first value, still marked with the
+            ' other end, as a tile's last play leaves it.
+            Dim tile As CDomino = gs.Players.SelectMany(Function(p) p.Dominos).First(Function(d) d.Value1 = openEnd AndAlso d.Value2 <> openEnd AndAlso d.Value2 <> otherEnd)
+            For Each p In gs.Players
+                If p.HasDomino(tile) Then p.PlayDomino(tile)
+            Next
+            human.AddDomino(tile)
+            tile.CanMove = True
+            tile.ScoreSide = If(atLeft, CGame.PlaySides.Right, CGame.PlaySides.Left)
+            table.Invoke(New MethodInvoker(Sub() table.Game.PositionDominos(0)))
+            table.DragTile(tile, TestTable.Centre(If(atLeft, gs.PlayedDominoLeft, gs.PlayedDominoRight)))
+
+            Assert.False(human.HasDomino(tile))
+            Assert.Equal(tile.Value2, If(atLeft, gs.ValidMoveLeft, gs.ValidMoveRight))
+            Assert.Equal(tile.Value2, tile.GivenValue)
+        Finally
+            table.CloseTable()
+        End Try
+    End Sub
 End Class
