@@ -647,6 +647,8 @@ Public Class CGame
             Select Case .NextToPlay
                 Case CGameState.NextPlayerToPlay.NextInTurn
                     .NextPlayer(.CurrentPlayer.Index).HasTurn = True
+                    ' NextTurn plays for the current player.
+                    .CurrentPlayerIndex = .NextPlayerIndex
                 Case CGameState.NextPlayerToPlay.Winner
                     .CurrentPlayer.HasTurn = True
             End Select

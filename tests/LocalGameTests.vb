@@ -187,12 +187,15 @@ Public Class LocalGameTests
         Return computer
     End Function
 
-    <Fact>
-    Public Sub RoundThatEndsIsScoredAndTheNextRoundIsDealt()
+    <Theory>
+    <InlineData(CGameState.NextPlayerToPlay.Winner, 0)>
+    <InlineData(CGameState.NextPlayerToPlay.NextInTurn, 1)>
+    Public Sub RoundThatEndsIsScoredAndTheNextRoundIsDealt(ByVal nextToPlay As CGameState.NextPlayerToPlay, ByVal openerAfterWinner As Integer)
         Dim table As TestTable = TestTable.Local(Seat.Computer, Seat.Computer, Seat.Computer, Seat.Computer)
         Try
             Dim turns As List(Of TurnSnapshot) = RecordTurns(table.Game)
             Dim gs As CGameState = table.Game.GameState
+            gs.NextToPlay = nextToPlay
             table.StartGame()
             Dim winner As CPlayer = PauseWithOneTileLeft(table)
             ' Team mode, counting all hands: the winner takes every other hand's pips.
@@ -211,6 +214,8 @@ Public Class LocalGameTests
 
             Assert.True(TestTable.WaitUntil(Function() gs.Round = 2 AndAlso gs.Players.All(Function(p) p.Dominos.Count = 7)))
             Assert.Equal(28, gs.Players.SelectMany(Function(p) p.Dominos).Select(Function(d) d.ID).Distinct().Count())
+            Assert.True(TestTable.WaitUntil(Function() gs.PlayedDominos.Count > 0))
+            Assert.Equal((winner.Index + openerAfterWinner) Mod 4, gs.PlayedDominos(gs.FirstPlayedIndex).Value.Index)
         Finally
             table.CloseTable()
         End Try
