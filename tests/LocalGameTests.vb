@@ -54,6 +54,15 @@ Public Class LocalGameTests
         Assert.True(table.WaitParked())
     End Sub
 
+    ''' <summary>
+    ''' Drags a tile onto an end that it fits, the right end first.
+    ''' </summary>
+    Private Shared Sub PlayOnItsEnd(ByVal table As TestTable, ByVal d As CDomino)
+        Dim gs As CGameState = table.Game.GameState
+        Dim atRight As Boolean = d.Value1 = gs.ValidMoveRight OrElse d.Value2 = gs.ValidMoveRight
+        table.DragTile(d, TestTable.Centre(If(atRight, gs.PlayedDominoRight, gs.PlayedDominoLeft)))
+    End Sub
+
     <Fact>
     Public Sub DealsSevenTilesToEachSeatAndTheDouble6Opens()
         Dim table As TestTable = TestTable.Local(Seat.Human, Seat.Computer, Seat.Computer, Seat.Computer)
@@ -132,8 +141,7 @@ Public Class LocalGameTests
 
             ' Dropped on the end that it fits, it is played there.
             Dim fit As CDomino = human.Dominos.First(Function(d) Fits(d, gs))
-            Dim atRight As Boolean = fit.Value1 = gs.ValidMoveRight OrElse fit.Value2 = gs.ValidMoveRight
-            table.DragTile(fit, TestTable.Centre(If(atRight, gs.PlayedDominoRight, gs.PlayedDominoLeft)))
+            PlayOnItsEnd(table, fit)
             Assert.False(human.HasDomino(fit))
             Assert.True(gs.PlayedDominos.Any(Function(kv) kv.Key Is fit AndAlso kv.Value Is human))
         Finally
@@ -309,8 +317,7 @@ Public Class LocalGameTests
             Assert.True(TestTable.WaitUntil(Function()
                                                 If gs.CurrentPlayerIndex <> 0 OrElse Not human.HasTurn OrElse Not human.Dominos.Any(Function(d) Fits(d, gs)) OrElse Not table.WaitParked() Then Return False
                                                 If gs.ValidMoveLeft <> gs.ValidMoveRight AndAlso Math.Min(gs.ValidMoveLeft, gs.ValidMoveRight) < 6 Then Return True
-                                                Dim fit As CDomino = human.Dominos.First(Function(d) Fits(d, gs))
-                                                table.DragTile(fit, TestTable.Centre(If(fit.Value1 = gs.ValidMoveRight OrElse fit.Value2 = gs.ValidMoveRight, gs.PlayedDominoRight, gs.PlayedDominoLeft)))
+                                                PlayOnItsEnd(table, human.Dominos.First(Function(d) Fits(d, gs)))
                                                 Return False
                                             End Function, 180))
             Dim atLeft As Boolean = gs.ValidMoveLeft < gs.ValidMoveRight
