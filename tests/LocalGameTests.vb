@@ -312,20 +312,23 @@ Public Class LocalGameTests
             table.PlayOpening()
             Dim gs As CGameState = table.Game.GameState
             Dim human As CPlayer = gs.Players(0)
-            ' The human's turn, with an end below 6 that the other end does not repeat; until then
-            ' the human plays the first tile that fits.
+            ' The human's turn, with two different ends and, in a hand, a tile that fits one of them
+            ' by its first value only; until then the human plays the first tile that fits.
+            Dim tile As CDomino = Nothing, atLeft As Boolean
             Assert.True(TestTable.WaitUntil(Function()
                                                 If gs.CurrentPlayerIndex <> 0 OrElse Not human.HasTurn OrElse Not human.Dominos.Any(Function(d) Fits(d, gs)) OrElse Not table.WaitParked() Then Return False
-                                                If gs.ValidMoveLeft <> gs.ValidMoveRight AndAlso Math.Min(gs.ValidMoveLeft, gs.ValidMoveRight) < 6 Then Return True
+                                                For Each toLeft In {True, False}
+                                                    Dim openEnd As Integer = If(toLeft, gs.ValidMoveLeft, gs.ValidMoveRight), otherEnd As Integer = If(toLeft, gs.ValidMoveRight, gs.ValidMoveLeft)
+                                                    tile = gs.Players.SelectMany(Function(p) p.Dominos).FirstOrDefault(Function(d) d.Value1 = openEnd AndAlso d.Value2 <> openEnd AndAlso d.Value2 <> otherEnd)
+                                                    atLeft = toLeft
+                                                    If tile IsNot Nothing AndAlso openEnd <> otherEnd Then Return True
+                                                Next
                                                 PlayOnItsEnd(table, human.Dominos.First(Function(d) Fits(d, gs)))
                                                 Return False
                                             End Function, 180))
-            Dim atLeft As Boolean = gs.ValidMoveLeft < gs.ValidMoveRight
-            Dim openEnd As Integer = If(atLeft, gs.ValidMoveLeft, gs.ValidMoveRight), otherEnd As Integer = If(atLeft, gs.ValidMoveRight, gs.ValidMoveLeft)
 
-            ' The human gets a tile that fits that end by its first value, still marked with the
-            ' other end, as a tile's last play leaves it.
-            Dim tile As CDomino = gs.Players.SelectMany(Function(p) p.Dominos).First(Function(d) d.Value1 = openEnd AndAlso d.Value2 <> openEnd AndAlso d.Value2 <> otherEnd)
+            ' The human gets that tile, still marked with the other end, as a tile's last play
+            ' leaves it.
             For Each p In gs.Players
                 If p.HasDomino(tile) Then p.PlayDomino(tile)
             Next
