@@ -222,8 +222,11 @@ Public Class LocalGameTests
 
             Assert.True(TestTable.WaitUntil(Function() gs.Round = 2 AndAlso gs.Players.All(Function(p) p.Dominos.Count = 7)))
             Assert.Equal(28, gs.Players.SelectMany(Function(p) p.Dominos).Select(Function(d) d.ID).Distinct().Count())
-            Assert.True(TestTable.WaitUntil(Function() gs.PlayedDominos.Count > 0))
-            Assert.Equal((winner.Index + openerAfterWinner) Mod 4, gs.PlayedDominos(gs.FirstPlayedIndex).Value.Index)
+            ' The next turn told is the new round's opening.
+            Assert.True(TestTable.WaitUntil(Function() turns.Last() IsNot ending))
+            Dim opening As TurnSnapshot = turns(turns.IndexOf(ending) + 1)
+            Assert.Single(opening.Chain)
+            Assert.Equal((winner.Index + openerAfterWinner) Mod 4, opening.Current)
         Finally
             table.CloseTable()
         End Try
