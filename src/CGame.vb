@@ -142,12 +142,12 @@ Public Class CGame
     End Class
 
     ''' <summary>
-    ''' Version number of the engine. On windows, it is taken from resource file and format is 
+    ''' Version number of the engine, taken from the engine's own assembly. Format is 
     ''' major.minor.build.revision.
     ''' </summary>
     Public Shared ReadOnly Property Version As Version
         Get
-            Return My.Application.Info.Version
+            Return GetType(CGame).Assembly.GetName().Version
         End Get
     End Property
 
@@ -1668,9 +1668,10 @@ Public Class CGame
             ' player.
             mGameState.CurrentPlayerIndex = i
             If mGameState.CurrentPlayer.HasDomino(6, 6) Then
-                ' A computer in a local game plays the 6-6 at once. Otherwise the holder keeps the
-                ' turn, and the loop waits for a drag or, in a remote game, for the server.
-                If mGameState.CurrentPlayer.PlayerType = CPlayer.PlayerTypes.Computer AndAlso mGameType = GameTypes.Normal Then 'computers do autmatic plays
+                ' A computer plays the 6-6 at once, unless this machine is a RemoteClient. Otherwise
+                ' the holder keeps the turn, and the loop waits for a drag or, for a seat of
+                ' another machine, for the server.
+                If mGameState.CurrentPlayer.PlayerType = CPlayer.PlayerTypes.Computer AndAlso mGameType <> GameTypes.RemoteClient Then 'computers do autmatic plays
                     For Each d In mGameState.CurrentPlayer.Dominos
                         If d.Is(6, 6) Then
                             mGameState.CurrentPlayer.HasTurn = True
@@ -1720,7 +1721,7 @@ Public Class CGame
 
             Case CPlayer.PlayerTypes.Human, CPlayer.PlayerTypes.Remote 'User points to a domino and the MouseUp handler is triggered
                 ' Both ends at -1 means an empty board, where any tile may open, so the match
-                ' check is skipped.
+                ' check is skipped; a seat of another machine still waits for the server.
                 If mGameState.ValidMoveLeft <> mGameState.ValidMoveRight OrElse mGameState.ValidMoveLeft <> -1 Then
                     h = False 'Looking for one domino that match any empty side of the board 
                     For Each hs In mGameState.CurrentPlayer.Dominos
@@ -1742,6 +1743,8 @@ Public Class CGame
                         ' Having no matching tile is a pass: the loop is released without a play.
                         evPlayerPlayed.Set()
                     End If
+                ElseIf mGameType <> GameTypes.Normal AndAlso mGameState.CurrentPlayer.ID <> mLoggedUser.ID Then
+                    WaitForPlayInfoFromServer()
                 End If
 
             Case Else
@@ -1917,9 +1920,8 @@ Public Class CGame
 ' after each removal.
 StartAgain:
             For Each sd In p.ScoringHistory
-                ' Entries are matched by Round against the played count, taken before the undone
-                ' tile is removed.
-                If sd.Round = mGameState.PlayedDominos.Count Then
+                ' Entries of the current round, the one the undone tile was played in, are removed.
+                If sd.Round = mGameState.Round Then
                     p.ScoringHistory.Remove(sd)
                     GoTo StartAgain
                 End If
@@ -1961,12 +1963,13 @@ StartAgain:
                     Exit For
                 End If
             Next
-            ' Only the end the undone tile was on gets its open value back.
+            ' Only the end the undone tile was on gets its open value back; at the round's first
+            ' tile that is the value AddPlayedDomino opened that end with.
             Select Case dominoPlayed.ScoreSide
                 Case PlaySides.Left
-                    mGameState.ValidMoveLeft = mGameState.PlayedDominoLeft.GivenValue
+                    mGameState.ValidMoveLeft = If(mGameState.PlayedDominoLeft Is dominoFirst, dominoFirst.Value1, mGameState.PlayedDominoLeft.GivenValue)
                 Case PlaySides.Right
-                    mGameState.ValidMoveRight = mGameState.PlayedDominoRight.GivenValue
+                    mGameState.ValidMoveRight = If(mGameState.PlayedDominoRight Is dominoFirst, dominoFirst.Value2, mGameState.PlayedDominoRight.GivenValue)
             End Select
         End If
 

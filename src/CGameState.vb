@@ -440,9 +440,9 @@ Public Class CGameState
 
         For Each kv In mPlayedDominos
             ' ret ends in the previous tile's text plus " - ", so Length - 4 is that tile's last
-            ' character. A non-double whose first character differs from it is reversed so that
-            ' neighbouring characters line up.
-            If ret <> "" AndAlso kv.Key.IsDouble = False AndAlso ret.Substring(ret.Length - 4, 1) <> kv.Key.ToString.Substring(0, 1) Then
+            ' character; the first tile meets the open left end instead. A non-double whose first
+            ' character differs from it is reversed so that neighbouring characters line up.
+            If kv.Key.IsDouble = False AndAlso If(ret = "", CStr(mValidMoveLeft), ret.Substring(ret.Length - 4, 1)) <> kv.Key.ToString.Substring(0, 1) Then
                 val = ReverseStr(kv.Key.ToString)
             Else
                 val = kv.Key.ToString

@@ -137,6 +137,43 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub ChainTextBeginsWithTheOpenLeftEndAndLinesUp()
+        Using game As CGame = NewGame("", "", "", "")
+            Lay(game, 0, "6:6")
+            Lay(game, 1, "2:6", True)
+            ' 2:4 on a left end of 2 lies with its 4 outward.
+            Lay(game, 2, "2:4", True)
+
+            Assert.Equal("4:2 - 2:6 - 6:6", game.GameState.sPlayedDominos())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GoBackInALaterRoundKeepsEarlierScoresAndReopensTheOpenersEnd()
+        Using game As CGame = NewGame("5:6", "6:6 0:1", "", "")
+            Dim gs As CGameState = game.GameState
+            gs.ResetRound()
+            gs.ResetRound()
+            gs.Players(1).AddScore(17)
+            gs.ResetRound()
+            ' The computers play as the game loop has them play: seat 0 opens with 5:6, seat 1 lays
+            ' 6:6 on the right.
+            For seat As Integer = 0 To 1
+                gs.CurrentPlayerIndex = seat
+                Dim play As CGame.PlayedDominoDef = gs.CurrentPlayer.Play(gs, 0)
+                gs.AddPlayedDomino(play.Domino, play.Insert)
+            Next
+            Assert.Equal("5:6 - 6:6", gs.sPlayedDominos())
+
+            game.GoBack()
+
+            Assert.Equal(17, gs.Players(1).Score)
+            Assert.Equal(5, gs.ValidMoveLeft)
+            Assert.Equal(6, gs.ValidMoveRight)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DominosBackImageIsDrawnOnTheFaceDownTiles()
         Using game As New CGame(New Form, CGame.GameTypes.Normal)
             Dim tile As CDomino = game.GameState.Dominos(0)
