@@ -54,15 +54,6 @@ Public Class LocalGameTests
         Assert.True(table.WaitParked())
     End Sub
 
-    ''' <summary>
-    ''' Drags a tile onto an end that it fits, the right end first.
-    ''' </summary>
-    Private Shared Sub PlayOnItsEnd(ByVal table As TestTable, ByVal d As CDomino)
-        Dim gs As CGameState = table.Game.GameState
-        Dim atRight As Boolean = d.Value1 = gs.ValidMoveRight OrElse d.Value2 = gs.ValidMoveRight
-        table.DragTile(d, TestTable.Centre(If(atRight, gs.PlayedDominoRight, gs.PlayedDominoLeft)))
-    End Sub
-
     <Fact>
     Public Sub DealsSevenTilesToEachSeatAndTheDouble6Opens()
         Dim table As TestTable = TestTable.Local(Seat.Human, Seat.Computer, Seat.Computer, Seat.Computer)
@@ -141,7 +132,7 @@ Public Class LocalGameTests
 
             ' Dropped on the end that it fits, it is played there.
             Dim fit As CDomino = human.Dominos.First(Function(d) Fits(d, gs))
-            PlayOnItsEnd(table, fit)
+            table.PlayOnItsEnd(fit)
             Assert.False(human.HasDomino(fit))
             Assert.True(gs.PlayedDominos.Any(Function(kv) kv.Key Is fit AndAlso kv.Value Is human))
         Finally
@@ -326,7 +317,7 @@ Public Class LocalGameTests
                                                     atLeft = toLeft
                                                     If tile IsNot Nothing AndAlso openEnd <> otherEnd Then Return True
                                                 Next
-                                                PlayOnItsEnd(table, human.Dominos.First(Function(d) Fits(d, gs)))
+                                                table.PlayOnItsEnd(human.Dominos.First(Function(d) Fits(d, gs)))
                                                 Return False
                                             End Function, 180))
 

@@ -104,51 +104,106 @@ Public Class OnlineTests
         Return String.Join(" | ", game.GameState.Players.Select(Function(p) String.Join(",", p.Dominos.Select(Function(d) d.ID).OrderBy(Function(id) id))))
     End Function
 
-    <Fact>
-    Public Sub TwoMachinesPlayTheSameGame()
+    ''' <summary>
+    ''' Opens a table for the owner and one for the client, seats the owner's three computers and
+    ''' the client's human in a new room, makes both machines' players, starts the owner's game,
+    ''' then the client's, waits for the hands and plays on them.
+    ''' </summary>
+    Private Shared Sub PlayInRoom(ByVal name As String, ByVal play As Action(Of TestTable, TestTable))
         Dim owner As TestTable = TestTable.Open(CGame.GameTypes.RemoteServer, Sub(game) Return)
         Dim client As TestTable = TestTable.Open(CGame.GameTypes.RemoteClient, Sub(game) Return)
         Try
-            Login(owner.Game, "owner.play@example.com")
-            owner.Game.CreateUpdateRemoteGame("Play", False)
-            For i As Integer = 1 To 3
-                owner.Game.LoginIntoRoom(owner.Game.ID)
-            Next
-            Login(client.Game, "client.play@example.com")
-            client.Game.LoginIntoRoom(owner.Game.ID)
-            Dim ownerID As Integer = owner.Game.LoggedUser.ID
-            MakePlayers(owner.Game, ownerID)
-            MakePlayers(client.Game, ownerID)
-
-            owner.StartGame()
-            client.StartGame(False)
-            Dim ownerState As CGameState = owner.Game.GameState, clientState As CGameState = client.Game.GameState
-            Assert.True(TestTable.WaitUntil(Function() clientState.Players.All(Function(p) p.Dominos.Count = 7)))
-            Assert.Equal(Hands(owner.Game), Hands(client.Game))
-
-            ' The 6-6 waits for a drag on the machine that plays its seat.
-            Dim holder As CPlayer = ownerState.Players.Single(Function(p) p.HasDomino(6, 6))
-            If holder.ID = ownerID Then
-                owner.PlayOpening()
-                client.PlayOpening()
-            Else
-                client.PlayOpening()
-                owner.PlayOpening()
-            End If
-
-            ' The client's human plays when its turn comes; both tables end up alike.
-            Dim human As CPlayer = clientState.Players.Single(Function(p) p.PlayerType = Seat.Human)
-            Assert.True(TestTable.WaitUntil(Function()
-                                                If clientState.CurrentPlayer Is human AndAlso human.HasTurn AndAlso CBool(TestTable.PrivateField(client.Game, "canStopGameLoop")) Then
-                                                    Dim fit As CDomino = human.Dominos.FirstOrDefault(Function(d) d.Value1 = clientState.ValidMoveRight OrElse d.Value2 = clientState.ValidMoveRight)
-                                                    If fit IsNot Nothing AndAlso clientState.PlayedDominos.Count = 1 Then client.DragTile(fit, TestTable.Centre(clientState.PlayedDominoRight))
-                                                    Return ownerState.PlayedDominos.Count >= 2 AndAlso ownerState.sPlayedDominos() = clientState.sPlayedDominos() AndAlso ownerState.CurrentPlayerIndex = clientState.CurrentPlayerIndex
-                                                End If
-                                                Return False
-                                            End Function, 180))
+            StartRoom(name, owner, client)
+            play(owner, client)
         Finally
             owner.CloseTable()
             client.CloseTable()
         End Try
+    End Sub
+
+    Private Shared Sub StartRoom(ByVal name As String, ByVal owner As TestTable, ByVal client As TestTable)
+        Login(owner.Game, "owner." & name.ToLower() & "@example.com")
+        owner.Game.CreateUpdateRemoteGame(name, False)
+        For i As Integer = 1 To 3
+            owner.Game.LoginIntoRoom(owner.Game.ID)
+        Next
+        Login(client.Game, "client." & name.ToLower() & "@example.com")
+        client.Game.UpdateRoomSettingsFromServer(owner.Game.ID)
+        client.Game.LoginIntoRoom(owner.Game.ID)
+        MakePlayers(owner.Game, owner.Game.LoggedUser.ID)
+        MakePlayers(client.Game, owner.Game.LoggedUser.ID)
+
+        owner.StartGame()
+        client.StartGame(False)
+        Assert.True(TestTable.WaitUntil(Function() client.Game.GameState.Players.All(Function(p) p.Dominos.Count = 7)))
+        Assert.Equal(Hands(owner.Game), Hands(client.Game))
+    End Sub
+
+    ''' <summary>
+    ''' True while both machines show the same chain and the same seat in turn.
+    ''' </summary>
+    Private Shared Function Alike(ByVal owner As TestTable, ByVal client As TestTable) As Boolean
+        Dim ownerState As CGameState = owner.Game.GameState, clientState As CGameState = client.Game.GameState
+        Return ownerState.sPlayedDominos() = clientState.sPlayedDominos() AndAlso ownerState.CurrentPlayerIndex = clientState.CurrentPlayerIndex
+    End Function
+
+    ''' <summary>
+    ''' Has the owner's computer or the client's human open the first round, waits for the human's
+    ''' turn with a tile that fits and the client's loop to wait for its drag, and returns that tile.
+    ''' </summary>
+    Private Shared Function WaitForHumanFit(ByVal client As TestTable) As CDomino
+        Dim gs As CGameState = client.Game.GameState
+        Dim human As CPlayer = gs.Players.Single(Function(p) p.PlayerType = Seat.Human)
+        ' The owner's computer plays its 6-6 by itself; the client's human drags its own.
+        If human.HasDomino(6, 6) Then client.PlayOpening()
+        Dim fit As CDomino = Nothing
+        ' The human may still have the turn of its last play until the loop moves on, so the turn
+        ' is checked again once the loop waits.
+        Assert.True(TestTable.WaitUntil(Function()
+                                            If gs.CurrentPlayer IsNot human OrElse Not client.WaitParked() OrElse gs.CurrentPlayer IsNot human OrElse Not human.HasTurn OrElse gs.PlayedDominos.Count = 0 Then Return False
+                                            fit = human.Dominos.FirstOrDefault(Function(d) {d.Value1, d.Value2}.Any(Function(v) v = gs.ValidMoveLeft OrElse v = gs.ValidMoveRight))
+                                            Return fit IsNot Nothing
+                                        End Function, 180))
+        Return fit
+    End Function
+
+    <Fact>
+    Public Sub TwoMachinesPlayTheSameGame()
+        PlayInRoom("Play", Sub(owner, client)
+            Dim ownerState As CGameState = owner.Game.GameState
+
+            ' Whoever opens, both machines reach the same chain by themselves; then the client's
+            ' human plays when its turn comes, and both tables end up alike.
+            Dim fit As CDomino = WaitForHumanFit(client)
+            Assert.True(ownerState.PlayedDominos.Any(Function(kv) kv.Key.Is(6, 6)))
+            client.PlayOnItsEnd(fit)
+            Assert.True(TestTable.WaitUntil(Function() ownerState.PlayedDominos.Any(Function(kv) kv.Key.ID = fit.ID) AndAlso Alike(owner, client), 60))
+        End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub AnotherMachinesSeatOpensALaterRound()
+        PlayInRoom("Rounds", Sub(owner, client)
+            Dim ownerState As CGameState = owner.Game.GameState, clientState As CGameState = client.Game.GameState
+
+            ' On its turn the client's human keeps, on both machines, only a tile that fits, and
+            ' wins the round with it. The winner opens the next round.
+            Dim last As CDomino = WaitForHumanFit(client)
+            Dim human As CPlayer = clientState.CurrentPlayer, nextRound As Integer = clientState.Round + 1
+            For Each gs In {ownerState, clientState}
+                For Each d In gs.Players(human.Index).Dominos.Where(Function(t) t.ID <> last.ID).ToList()
+                    gs.Players(human.Index).PlayDomino(d)
+                Next
+            Next
+            client.PlayOnItsEnd(last)
+
+            Assert.True(TestTable.WaitUntil(Function() clientState.Round = nextRound AndAlso human.Dominos.Count = 7 AndAlso human.HasTurn AndAlso clientState.PlayedDominos.Count = 0, 60))
+            Assert.True(client.WaitParked())
+            Dim opener As CDomino = human.Dominos(0)
+            client.DragTile(opener, client.BoardCentre)
+
+            Assert.True(TestTable.WaitUntil(Function() ownerState.Round = nextRound AndAlso ownerState.PlayedDominos.Count > 0 AndAlso Alike(owner, client), 60))
+            Assert.Equal(human.Index, ownerState.PlayedDominos.Single(Function(kv) kv.Key.ID = opener.ID).Value.Index)
+        End Sub)
     End Sub
 End Class

@@ -12,7 +12,12 @@ Public Class TestTable
     Public ReadOnly Game As CGame
 
     Private Sub New(ByVal gameType As CGame.GameTypes)
+        ' Under Mono, a window mapped under the pointer starts a hover timer that all UI threads
+        ' share, and two tables' threads racing on it kill the process: the pointer is kept off
+        ' the tables.
+        StartPosition = FormStartPosition.Manual
         Size = New Size(1000, 760)
+        Cursor.Position = New Point(Screen.PrimaryScreen.Bounds.Right - 1, Screen.PrimaryScreen.Bounds.Bottom - 1)
         Game = New CGame(Me, gameType)
     End Sub
 
@@ -76,6 +81,15 @@ Public Class TestTable
     Public Sub DragTile(ByVal d As CDomino, ByVal toPoint As Point)
         Assert.True(WaitUntil(Function() d.Location = d.NewLocation))
         Drag(Centre(d), toPoint)
+    End Sub
+
+    ''' <summary>
+    ''' Drags a tile onto an end that it fits, the right end first.
+    ''' </summary>
+    Public Sub PlayOnItsEnd(ByVal d As CDomino)
+        Dim gs As CGameState = Game.GameState
+        Dim atRight As Boolean = d.Value1 = gs.ValidMoveRight OrElse d.Value2 = gs.ValidMoveRight
+        DragTile(d, Centre(If(atRight, gs.PlayedDominoRight, gs.PlayedDominoLeft)))
     End Sub
 
     Public Shared Function Centre(ByVal d As CDomino) As Point
