@@ -34,14 +34,6 @@ Public Class LocalGameTests
         Return turns
     End Function
 
-    Private Shared Function Fits(ByVal d As CDomino, ByVal left As Integer, ByVal right As Integer) As Boolean
-        Return d.Value1 = left OrElse d.Value2 = left OrElse d.Value1 = right OrElse d.Value2 = right
-    End Function
-
-    Private Shared Function Fits(ByVal d As CDomino, ByVal gs As CGameState) As Boolean
-        Return Fits(d, gs.ValidMoveLeft, gs.ValidMoveRight)
-    End Function
-
     ''' <summary>
     ''' Waits for the human at seat 0 to have the turn with a tile that fits, and the game loop
     ''' to wait for its drag.
@@ -50,7 +42,7 @@ Public Class LocalGameTests
         Dim gs As CGameState = table.Game.GameState
         Dim human As CPlayer = gs.Players(0)
         table.PlayOpening()
-        Assert.True(TestTable.WaitUntil(Function() gs.CurrentPlayerIndex = 0 AndAlso human.HasTurn AndAlso gs.PlayedDominos.Count > 0 AndAlso human.Dominos.Any(Function(d) Fits(d, gs)), 180))
+        Assert.True(TestTable.WaitUntil(Function() gs.CurrentPlayerIndex = 0 AndAlso human.HasTurn AndAlso gs.PlayedDominos.Count > 0 AndAlso human.Dominos.Any(Function(d) TestTable.Fits(d, gs)), 180))
         Assert.True(table.WaitParked())
     End Sub
 
@@ -90,7 +82,7 @@ Public Class LocalGameTests
                     Dim mover As Integer = (before.Current + 1) Mod 4
                     Assert.Equal(mover, after.Current)
                     If after.Chain.Count = before.Chain.Count Then
-                        Assert.DoesNotContain(before.Hands(mover), Function(d) Fits(d, before.Left, before.Right))
+                        Assert.DoesNotContain(before.Hands(mover), Function(d) TestTable.Fits(d, before.Left, before.Right))
                     Else
                         Assert.Equal(before.Chain.Count + 1, after.Chain.Count)
                         Dim atLeft As Boolean = Not before.Chain.Contains(after.Chain(0))
@@ -117,7 +109,7 @@ Public Class LocalGameTests
             Dim count As Integer = gs.PlayedDominos.Count
 
             ' Dropped on an end that it does not fit, the tile slides back to its place in the hand.
-            Dim misfit As CDomino = human.Dominos.First(Function(d) Not Fits(d, gs))
+            Dim misfit As CDomino = human.Dominos.First(Function(d) Not TestTable.Fits(d, gs))
             Dim place As Point = misfit.NewLocation
             table.DragTile(misfit, TestTable.Centre(gs.PlayedDominoRight))
             Assert.True(human.HasDomino(misfit))
@@ -131,7 +123,7 @@ Public Class LocalGameTests
             Assert.Same(first, human.Dominos(1))
 
             ' Dropped on the end that it fits, it is played there.
-            Dim fit As CDomino = human.Dominos.First(Function(d) Fits(d, gs))
+            Dim fit As CDomino = human.Dominos.First(Function(d) TestTable.Fits(d, gs))
             table.PlayOnItsEnd(fit)
             Assert.False(human.HasDomino(fit))
             Assert.True(gs.PlayedDominos.Any(Function(kv) kv.Key Is fit AndAlso kv.Value Is human))
@@ -156,7 +148,7 @@ Public Class LocalGameTests
             table.Drag(box, box)
 
             Assert.True(TestTable.WaitUntil(Function() human.Dominos.Any(Function(d) d.BackColor = Color.Red), 10))
-            Assert.All(human.Dominos.Where(Function(d) d.BackColor = Color.Red), Sub(d) Assert.True(Fits(d, gs)))
+            Assert.All(human.Dominos.Where(Function(d) d.BackColor = Color.Red), Sub(d) Assert.True(TestTable.Fits(d, gs)))
             Assert.Equal(count, gs.PlayedDominos.Count)
             ' The suggestion runs on its own thread, which the game does not wait for when disposed.
             Assert.True(TestTable.WaitUntil(Function() human.DeepThinkingPercentage = 0, 10))
@@ -175,7 +167,7 @@ Public Class LocalGameTests
         table.Game.Pause()
         Assert.True(table.WaitParked())
         Dim computer As CPlayer = gs.CurrentPlayer
-        Dim keep As CDomino = gs.Players.SelectMany(Function(p) p.Dominos).First(Function(d) Fits(d, gs))
+        Dim keep As CDomino = gs.Players.SelectMany(Function(p) p.Dominos).First(Function(d) TestTable.Fits(d, gs))
         For Each p In gs.Players
             If p.HasDomino(keep) Then p.PlayDomino(keep)
         Next
@@ -310,14 +302,14 @@ Public Class LocalGameTests
             ' by its first value only; until then the human plays the first tile that fits.
             Dim tile As CDomino = Nothing, atLeft As Boolean
             Assert.True(TestTable.WaitUntil(Function()
-                                                If gs.CurrentPlayerIndex <> 0 OrElse Not human.HasTurn OrElse Not human.Dominos.Any(Function(d) Fits(d, gs)) OrElse Not table.WaitParked() Then Return False
+                                                If gs.CurrentPlayerIndex <> 0 OrElse Not human.HasTurn OrElse Not human.Dominos.Any(Function(d) TestTable.Fits(d, gs)) OrElse Not table.WaitParked() Then Return False
                                                 For Each toLeft In {True, False}
                                                     Dim openEnd As Integer = If(toLeft, gs.ValidMoveLeft, gs.ValidMoveRight), otherEnd As Integer = If(toLeft, gs.ValidMoveRight, gs.ValidMoveLeft)
                                                     tile = gs.Players.SelectMany(Function(p) p.Dominos).FirstOrDefault(Function(d) d.Value1 = openEnd AndAlso d.Value2 <> openEnd AndAlso d.Value2 <> otherEnd)
                                                     atLeft = toLeft
                                                     If tile IsNot Nothing AndAlso openEnd <> otherEnd Then Return True
                                                 Next
-                                                table.PlayOnItsEnd(human.Dominos.First(Function(d) Fits(d, gs)))
+                                                table.PlayOnItsEnd(human.Dominos.First(Function(d) TestTable.Fits(d, gs)))
                                                 Return False
                                             End Function, 180))
 

@@ -161,7 +161,7 @@ Public Class OnlineTests
         ' is checked again once the loop waits.
         Assert.True(TestTable.WaitUntil(Function()
                                             If gs.CurrentPlayer IsNot human OrElse Not client.WaitParked() OrElse gs.CurrentPlayer IsNot human OrElse Not human.HasTurn OrElse gs.PlayedDominos.Count = 0 Then Return False
-                                            fit = human.Dominos.FirstOrDefault(Function(d) {d.Value1, d.Value2}.Any(Function(v) v = gs.ValidMoveLeft OrElse v = gs.ValidMoveRight))
+                                            fit = human.Dominos.FirstOrDefault(Function(d) TestTable.Fits(d, gs))
                                             Return fit IsNot Nothing
                                         End Function, 180))
         Return fit

@@ -92,6 +92,14 @@ Public Class TestTable
         DragTile(d, Centre(If(atRight, gs.PlayedDominoRight, gs.PlayedDominoLeft)))
     End Sub
 
+    Public Shared Function Fits(ByVal d As CDomino, ByVal left As Integer, ByVal right As Integer) As Boolean
+        Return d.Value1 = left OrElse d.Value2 = left OrElse d.Value1 = right OrElse d.Value2 = right
+    End Function
+
+    Public Shared Function Fits(ByVal d As CDomino, ByVal gs As CGameState) As Boolean
+        Return Fits(d, gs.ValidMoveLeft, gs.ValidMoveRight)
+    End Function
+
     Public Shared Function Centre(ByVal d As CDomino) As Point
         Return New Point(d.Left + d.Width \ 2, d.Top + d.Height \ 2)
     End Function
