@@ -850,7 +850,7 @@ Imports System.Windows.Forms
 			' Setting the same point again does not signal the slide.
 			If mNewLocation.X <> value.X OrElse mNewLocation.Y <> value.Y Then
 				mNewLocation = value
-				If Not mGame Is Nothing Then
+				If Not AnimateEvent Is Nothing Then
 					AnimateEvent.Set()
 				End If
 			End If
@@ -981,7 +981,7 @@ Imports System.Windows.Forms
 				If mRounded Then
 					FillRoundedRectangle(g, 0, 0, x, y, 8, backColorBrush)
 				Else
-					.FillRectangle(New SolidBrush(mBackColor), 0, 0, x, y)
+					.FillRectangle(backColorBrush, 0, 0, x, y)
 				End If
 
 				If mMouseIsDown Then
@@ -993,6 +993,7 @@ Imports System.Windows.Forms
 						.DrawRectangle(p, 0, 0, x, y)
 						.DrawRectangle(p, 1, 1, x - 2, y - 2)
 					End If
+					p.Dispose()
 				Else
 					If mRounded Then
 						DrawRoundedRectangle(g, 0, 0, x, y, 8, DomPen)
@@ -1136,6 +1137,7 @@ Imports System.Windows.Forms
 			mIsRendering = True
 
 			If Not mDominoImageNew Is Nothing Then
+				If Not mDominoImage Is Nothing Then mDominoImage.Dispose()
 				mDominoImage = mDominoImageNew.Clone
 				mDominoImageNew.Dispose()
 				mDominoImageNew = Nothing
@@ -1149,9 +1151,9 @@ Imports System.Windows.Forms
 			If mIsMoving AndAlso mGame.GameState.PlayedDominos.Count > 0 Then
 
 				'Get dist to top center of board
-				Dim xLeft As Integer = mGame.GameState.PlayedDominoLeft.NewLocation.X + mGame.GameState.PlayedDominoLeft.Width \ 2 - Left + Width \ 2
+				Dim xLeft As Integer = mGame.GameState.PlayedDominoLeft.NewLocation.X + mGame.GameState.PlayedDominoLeft.Width \ 2 - Left - Width \ 2
 				Dim yLeft As Integer = mGame.GameState.PlayedDominoLeft.NewLocation.Y - Top
-				Dim xRight As Integer = mGame.GameState.PlayedDominoRight.NewLocation.X + mGame.GameState.PlayedDominoRight.Width \ 2 - Left + Width \ 2
+				Dim xRight As Integer = mGame.GameState.PlayedDominoRight.NewLocation.X + mGame.GameState.PlayedDominoRight.Width \ 2 - Left - Width \ 2
 				Dim yRight As Integer = mGame.GameState.PlayedDominoRight.NewLocation.Y - Top
 
 				Dim distLeft As Integer = CInt(Math.Sqrt(Math.Pow(xLeft, 2) + Math.Pow(yLeft, 2)))
@@ -1234,6 +1236,7 @@ Imports System.Windows.Forms
 					.FillEllipse(drawBrush, w - margin - dotDiam, t + h \ 4 - rad, dotDiam, dotDiam)
 			End Select
 		End With
+		drawBrush.Dispose()
 
 	End Sub
 
@@ -1412,14 +1415,15 @@ Imports System.Windows.Forms
 
 			'close the wait handle
 			AnimateEvent.Close()
-
-			If mShadowColor Is Nothing = False Then mShadowColor.Dispose()
-			If mDominoImage Is Nothing = False Then mDominoImage.Dispose()
-			If mDominoImageNew Is Nothing = False Then mDominoImageNew.Dispose()
-			If mDominoShadowImage Is Nothing = False Then mDominoShadowImage.Dispose()
-
-			mGame = Nothing
 		End If
+
+		If mShadowColor Is Nothing = False Then mShadowColor.Dispose()
+		If mDominoImage Is Nothing = False Then mDominoImage.Dispose()
+		If mDominoImageNew Is Nothing = False Then mDominoImageNew.Dispose()
+		If mDominoShadowImage Is Nothing = False Then mDominoShadowImage.Dispose()
+
+		If Not mGame Is Nothing Then RemoveHandler mGame.BoardBackColorChanged, AddressOf DrawDomino
+		mGame = Nothing
 
 		GC.SuppressFinalize(Me)
 	End Sub

@@ -317,6 +317,7 @@ Public Class CGame
             brush2.Dispose()
             font.Dispose()
             brush1.Dispose()
+            sf.Dispose()
         End If
         mIsRendering = False
     End Sub
@@ -554,7 +555,7 @@ Public Class CGame
                 Case TurnStates.ClosedAndLoose
                     mGameState.CurrentPlayerIndex = GameState.NextPlayerIndex
                     ResetRound()
-                Case TurnStates.ClosedAndWon, TurnStates.WinNormal, TurnStates.WinCapicua
+                Case TurnStates.ClosedAndWon, TurnStates.WinNormal, TurnStates.WinCapicua, TurnStates.WinDouble
                     ResetRound()
                 Case TurnStates.AllPass
                     If GameState.CurrentPlayer.IsShowingMessage Then Sleep(mDelay * 2.5)
@@ -1015,6 +1016,7 @@ Public Class CGame
             Return mBoardBackColor.Color
         End Get
         Set(ByVal value As Color)
+            mBoardBackColor.Dispose()
             mBoardBackColor = New SolidBrush(value)
             RaiseEvent BoardBackColorChanged()
         End Set

@@ -755,7 +755,7 @@ Public Class CGameState
         If insert Then
             mPlayedDominos.Insert(0, New KeyValuePair(Of CDomino, CPlayer)(d, CurrentPlayer))
 
-            If mPlayedDominos(1).Key Is Nothing Then
+            If mPlayedDominos.Count = 1 Then
                 ' this is the first dominos to be played !
                 mValidMoveLeft = d.Value1
                 mValidMoveRight = d.Value2
@@ -913,7 +913,7 @@ Public Class CGameState
                 If mGameFormat.WinWithDoublePoints > 0 AndAlso Me.CanAddBonus(mGameFormat.WinWithDoublePoints, CPlayer.ScoreData.BonusTypes.WinDouble) Then
                     CurrentPlayer.AddScore(mGameFormat.WinWithDoublePoints, CPlayer.ScoreData.BonusTypes.WinDouble)
                     If Not isSimulation Then CurrentPlayer.Message = "Gana " & CStr(CurrentPlayer.ScoreNormalOnRound(-1)) & " puntos" & vbCrLf & " más " & Me.mGameFormat.WinWithDoublePoints.ToString & " puntos " & vbCrLf & "por dominar con un doble"
-                    CheckTurnState = TurnStates.WinCapicua
+                    CheckTurnState = TurnStates.WinDouble
                 Else
                     If Not isSimulation Then CurrentPlayer.Message = "Gana " & CStr(CurrentPlayer.ScoreNormalOnRound(-1)) & " puntos!"
                     CheckTurnState = TurnStates.WinNormal

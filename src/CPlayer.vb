@@ -119,8 +119,8 @@ Public Class CPlayer
         End Property
 
         Function Remove(ByVal item As ScoreData) As Boolean Implements ICollection(Of ScoreData).Remove
-            mList.Remove(item)
-            mSum -= item.Points
+            Remove = mList.Remove(item)
+            If Remove Then mSum -= item.Points
         End Function
 
         Function GetEnumerator() As IEnumerator(Of ScoreData) Implements IEnumerable(Of ScoreData).GetEnumerator
@@ -141,6 +141,7 @@ Public Class CPlayer
                 Return mList.Item(index)
             End Get
             Set(ByVal value As ScoreData)
+                mSum += value.Points - mList.Item(index).Points
                 mList.Item(index) = value
             End Set
         End Property
@@ -406,6 +407,7 @@ Public Class CPlayer
             Dim oldColor As Color
             oldColor = mShadowColor.Color
             If oldColor.ToArgb <> value.Color.ToArgb Then
+                mShadowColor.Dispose()
                 mShadowColor = value
                 mGame.ForceRender()
             End If
@@ -458,6 +460,7 @@ Public Class CPlayer
         ' Ticks already queued still run after the timer is disposed; like Render, they stop once
         ' the player is disposing, before the game drops its form.
         If mDoZoom = True AndAlso Not mIsDisposing Then
+            SyncLock Me
             Select Case msgZoomDir
                 Case ZoomDirections.ZoomIn
                     If msgWidth >= msgWidthZoomIn Then
@@ -518,6 +521,7 @@ Public Class CPlayer
                         mDoZoom = False
                     End If
             End Select
+            End SyncLock
             mGame.ForceRender()
         End If
 
@@ -894,6 +898,7 @@ Public Class CPlayer
     Private Sub ResetShadowColor()
         ' The shadow is the game's back colour at 0.7 brightness with alpha 80. It is rebuilt
         ' whenever the game's back colour changes.
+        If Not mShadowColor Is Nothing Then mShadowColor.Dispose()
         mShadowColor = New SolidBrush(Color.FromArgb(80, RGBHSL.ModifyBrightness(mGame.BackColor, 0.7)))
     End Sub
 
@@ -1123,11 +1128,11 @@ Public Class CPlayer
                         If ngsPLeft.Players(myPlayerIndex).Score > ngsPRight.Players(myPlayerIndex).Score Then
                             ngsTest.AddPlayedDomino(d, True, True)
                             d.ScoreSide = CGame.PlaySides.Left
-                            ngsPLeft.Dispose()
-                            ngsPLeft = ngsPRight
                         ElseIf ngsPLeft.NextPlayer(myPlayerIndex).Score > ngsPRight.NextPlayer(myPlayerIndex).Score Then
                             ngsTest.AddPlayedDomino(d, False, True)
                             d.ScoreSide = CGame.PlaySides.Right
+                            ngsPLeft.Dispose()
+                            ngsPLeft = ngsPRight
                         Else
                             ngsTest.AddPlayedDomino(d, True, True)
                             d.ScoreSide = CGame.PlaySides.Left
@@ -1245,6 +1250,9 @@ Public Class CPlayer
 
                 If Not gsPLeft Is Nothing Then
                     If Not gsPLeft.IsDisposed Then gsPLeft.Dispose()
+                End If
+                If Not gsPRight Is Nothing Then
+                    If Not gsPRight.IsDisposed Then gsPRight.Dispose()
                 End If
 
             Next
@@ -1492,7 +1500,7 @@ Public Class CPlayer
                 End Select
 
             ElseIf recursion <= mDeepThinkingLevel Then
-                PlayerPlayDomino = gs.CurrentPlayer.Play(ogs, recursion)
+                PlayerPlayDomino = gs.CurrentPlayer.Play(gs, recursion)
             Else
                 Exit While
             End If
@@ -1516,7 +1524,7 @@ Public Class CPlayer
                         End If
                         Exit While
 
-                    Case CGame.TurnStates.WinNormal, CGame.TurnStates.ClosedAndWon
+                    Case CGame.TurnStates.WinNormal, CGame.TurnStates.ClosedAndWon, CGame.TurnStates.WinDouble
                         gs.AddPlayersPoints(gs.CurrentPlayerIndex)
                         If gs.TeamMode = True Then
                             gs.TeamPlayer.ScoringHistory = gs.CurrentPlayer.ScoringHistory
@@ -1661,7 +1669,7 @@ Public Class CPlayer
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return MyBase.GetHashCode()
+        Return mIndex.GetHashCode()
     End Function
 
     ''' <summary>
@@ -1695,6 +1703,7 @@ Public Class CPlayer
                 mDominos = Nothing
 
                 If mGame.OwnerForm IsNot Nothing Then
+                    RemoveHandler mGame.BackColorChanged, AddressOf ResetShadowColor
                     fontName.Dispose()
                     fontPoints.Dispose()
                     fontMessage.Dispose()

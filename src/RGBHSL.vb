@@ -52,7 +52,7 @@ Public Class RGBHSL
     Public Shared Function SetBrightness(ByVal c As Color, ByVal brightness As Double) As Color
         Dim ThisHSL As HSL = RGBtoHSL(c)
         ThisHSL.L = brightness
-        Return HSLtoRGB(ThisHSL)
+        Return Color.FromArgb(c.A, HSLtoRGB(ThisHSL))
     End Function
     ''' <summary>
     ''' The argument is a factor, so 0.5 halves lightness and results above 1 clamp to white.
@@ -60,24 +60,24 @@ Public Class RGBHSL
     Public Shared Function ModifyBrightness(ByVal c As Color, ByVal brightness As Double) As Color
         Dim ThisHSL As HSL = RGBtoHSL(c)
         ThisHSL.L *= brightness
-        Return HSLtoRGB(ThisHSL)
+        Return Color.FromArgb(c.A, HSLtoRGB(ThisHSL))
     End Function
 
     Public Shared Function SetSaturation(ByVal c As Color, ByVal Saturation As Double) As Color
         Dim ThisHSL As HSL = RGBtoHSL(c)
         ThisHSL.S = Saturation
-        Return HSLtoRGB(ThisHSL)
+        Return Color.FromArgb(c.A, HSLtoRGB(ThisHSL))
     End Function
     Public Shared Function ModifySaturation(ByVal c As Color, ByVal Saturation As Double) As Color
         Dim ThisHSL As HSL = RGBtoHSL(c)
         ThisHSL.S *= Saturation
-        Return HSLtoRGB(ThisHSL)
+        Return Color.FromArgb(c.A, HSLtoRGB(ThisHSL))
     End Function
 
     Public Shared Function SetHue(ByVal c As Color, ByVal Hue As Double) As Color
         Dim ThisHSL As HSL = RGBtoHSL(c)
         ThisHSL.H = Hue
-        Return HSLtoRGB(ThisHSL)
+        Return Color.FromArgb(c.A, HSLtoRGB(ThisHSL))
     End Function
     ''' <summary>
     ''' A scaled hue past 1 sticks at 1 and does not wrap around the color wheel.
@@ -85,7 +85,7 @@ Public Class RGBHSL
     Public Shared Function ModifyHue(ByVal c As Color, ByVal Hue As Double) As Color
         Dim ThisHSL As HSL = RGBtoHSL(c)
         ThisHSL.H *= Hue
-        Return HSLtoRGB(ThisHSL)
+        Return Color.FromArgb(c.A, HSLtoRGB(ThisHSL))
     End Function
     Public Shared Function HSLtoRGB(ByVal hsl As HSL) As Color
         Dim r As Double = 0

@@ -136,15 +136,34 @@ Public Class RuleTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub ChainTextBeginsWithTheOpenLeftEndAndLinesUp()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub ChainTextBeginsWithTheOpenLeftEndAndLinesUp(ByVal openAtLeft As Boolean)
         Using game As CGame = NewGame("", "", "", "")
-            Lay(game, 0, "6:6")
+            Lay(game, 0, "6:6", openAtLeft)
             Lay(game, 1, "2:6", True)
             ' 2:4 on a left end of 2 lies with its 4 outward.
             Lay(game, 2, "2:4", True)
 
             Assert.Equal("4:2 - 2:6 - 6:6", game.GameState.sPlayedDominos())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ComputerLooksAtTheReplyTheNextSeatWouldChoose()
+        ' Ends 6 and 0. After 1:6 the next seat would lay 0:1 on the 0, leaving 1 at both ends for
+        ' its partner's 1:3. After 0:5 only seat 2 can play, and then seat 0 goes out with 1:6.
+        Using game As CGame = NewGame("1:6 0:5", "0:1 3:3", "4:5 2:2", "1:3")
+            Dim gs As CGameState = game.GameState
+            Lay(game, 1, "6:6")
+            Lay(game, 1, "0:6")
+            For Each p In gs.Players
+                p.DeepThinkingLevel = 4
+            Next
+            gs.CurrentPlayerIndex = 0
+
+            Assert.Equal("0:5", gs.CurrentPlayer.Play(gs, 0).Domino.ToString)
         End Using
     End Sub
 
@@ -170,6 +189,22 @@ Public Class RuleTests
             Assert.Equal(17, gs.Players(1).Score)
             Assert.Equal(5, gs.ValidMoveLeft)
             Assert.Equal(6, gs.ValidMoveRight)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ShadeOfATranslucentColourKeepsItsAlpha()
+        Assert.Equal(128, RGBHSL.ModifyBrightness(Color.FromArgb(128, Color.Red), 0.5).A)
+    End Sub
+
+    <Fact>
+    Public Sub TileOfAGameWithoutAFormTakesANewLocation()
+        Using game As CGame = NewGame("", "", "", ""), search As New CGame(game.GameState)
+            Dim tile As New CDomino(1, 2, search)
+
+            tile.NewLocation = New Point(3, 4)
+
+            Assert.Equal(New Point(3, 4), tile.NewLocation)
         End Using
     End Sub
 
