@@ -1330,7 +1330,7 @@ Imports System.Windows.Forms
 	End Function
 
 	Public Overrides Function GetHashCode() As Integer
-		Return MyBase.GetHashCode()
+		Return (mVal1 * 7 + mVal2).GetHashCode()
 	End Function
 
 	Public Overrides Function Equals(ByVal obj As Object) As Boolean
