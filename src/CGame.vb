@@ -158,13 +158,6 @@ Public Class CGame
     Private Sub FormatBackImage()
         If mBoardBackImage Is Nothing Then Exit Sub
 
-        Dim scaleFactor As Double
-        Dim ratio As Double
-        Dim w, h As Integer
-
-        w = mOwnerForm.DisplayRectangle.Width - (mBoardMargins(0).X + mBoardMargins(1).X)
-        h = mOwnerForm.DisplayRectangle.Height - (mBoardMargins(0).Y + mBoardMargins(1).Y)
-
         ' The previous copy is disposed before it is replaced.
         If mBoardBackImageFixed IsNot Nothing Then
             mBoardBackImageFixed.Dispose()
@@ -172,10 +165,7 @@ Public Class CGame
 
         ' The rotated copy is always made fresh from mBoardBackImage, so repeated resizes do not
         ' stack rotations.
-        mBoardBackImageFixed = CType(mBoardBackImage.Clone(), Image)
-
-        scaleFactor = Min(w, h) / 4
-        ratio = mBoardBackImage.Width / mBoardBackImage.Height
+        mBoardBackImageFixed = mBoardBackImage.Clone()
         RotateImage(mBoardBackImageFixed, -45, Color.Transparent)
 
     End Sub
@@ -979,7 +969,7 @@ Public Class CGame
     ''' Index 0 holds the left (X) and top (Y) margins, and index 1 the right and bottom ones.
     ''' Render recomputes them from hand sizes.
     ''' </summary>
-    Private mBoardMargins() As Point = New Point(1) {(New Point(20, 20)), (New Point(20, 20))}
+    Private mBoardMargins() As Point = New Point(1) {New Point(20, 20), New Point(20, 20)}
     Private mBoardBackColor As SolidBrush
     Private mBoardBorderColor As Pen = New Pen(Color.Black, 2)
     ''' <summary>
@@ -1218,10 +1208,8 @@ Public Class CGame
         Static lastWidth As Integer
         Dim d As CDomino
         Dim direction, lastDirection As Directions
-        Dim progressive, rotateStep As Boolean
         Dim d1, d2 As CDomino
         Dim x, y As Integer
-        Dim dSize As Size
 
         If mGameState.Players.Count < 4 Then
             ' With fewer than four players there is nothing to lay out, so the form is only
@@ -1239,9 +1227,6 @@ Public Class CGame
                 lastWidth = mOwnerForm.Width
                 lastHeight = mOwnerForm.Height
                 With mGameState.Players.Item(0)
-                    If mGameState.Players.Item(0) Is Nothing Then
-                        mGameState.Players.Item(0) = mGameState.Players.Item(0)
-                    End If
                     If .Dominos.Count > 0 Then
                         If LimitPlayer = -1 OrElse LimitPlayer = i Then
                             ' Centres player 0's row along the bottom edge, with each tile taking
@@ -1350,7 +1335,6 @@ Public Class CGame
                         End If
 
                     Case Directions.SwitchUp, Directions.Up 'Right
-                        rotateStep = True
                         If .IsDouble Then
                             If direction = Directions.Up Then .RotateLeft()
                         Else
@@ -1439,7 +1423,6 @@ Public Class CGame
                             End If
 
                         Case Directions.SwitchDown, Directions.Down
-                            rotateStep = True
                             If .IsDouble Then
                                 If lastDirection = Directions.Down Then .RotateLeft()
                             Else

@@ -97,12 +97,12 @@ Public Class CGameState
 
         ' OpeningPassWins, AllPassWins and WinWithDoubleWins are not set here, so they start
         ' False. NextToPlay and CloseGame start at Winner and NextInTurn.
-        mGameFormat.MaxPoints = CShort(200)
-        mGameFormat.OpeningPassPoints = CShort(25)
-        mGameFormat.AllPassPoints = CShort(25)
-        mGameFormat.CapicuaPoints = CShort(25)
+        mGameFormat.MaxPoints = 200
+        mGameFormat.OpeningPassPoints = 25
+        mGameFormat.AllPassPoints = 25
+        mGameFormat.CapicuaPoints = 25
         mGameFormat.CapicuaWins = True
-        mGameFormat.WinWithDoublePoints = CShort(0) ' Default to NO points.
+        mGameFormat.WinWithDoublePoints = 0 ' Default to NO points.
         mGameFormat.CountPoints = CountPointsMode.All
         mGameFormat.TeamMode = True
 
