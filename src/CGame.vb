@@ -1521,7 +1521,7 @@ Public Class CGame
     ''' <remarks></remarks>
     Private Sub HandleUserPlay(ByRef ds As CDomino, ByVal e As MouseEventArgs)
         Dim d As CDomino
-        Dim C As Boolean
+        Dim droppedOnBoard As Boolean
         Dim dLeftXP, dRightXP, dLeftYP, dRightYP, dLeftP, dRightP As Integer
 
         d = GetDominoUnderneath(ds, e.X, e.Y)
@@ -1552,12 +1552,13 @@ Public Class CGame
             End If
         Next
 
-        ' C is True when the tile's vertical centre lies above the bottom margin, meaning it was
-        ' dropped on the board and not on the bottom hand row, and no suggestion is running.
-        C = (ds.Top + ds.RealHeight \ 2 < mOwnerForm.DisplayRectangle.Height - mBoardMargins(1).Y) And Not mIsSuggesting
+        ' droppedOnBoard is True when the tile's vertical centre lies above the bottom margin,
+        ' meaning it was dropped on the board and not on the bottom hand row, and no suggestion is
+        ' running.
+        droppedOnBoard = (ds.Top + ds.RealHeight \ 2 < mOwnerForm.DisplayRectangle.Height - mBoardMargins(1).Y) And Not mIsSuggesting
         If d Is Nothing Then   'if is not over any domino, check if we can open the board, or find the nearest domino if any
 
-            If mGameState.IsFirstTurn AndAlso C Then 'to start, first user needs to play only on the center
+            If mGameState.IsFirstTurn AndAlso droppedOnBoard Then 'to start, first user needs to play only on the center
                 ' In the first round the empty board takes only 6-6. Later rounds may open with
                 ' any tile.
                 If mGameState.PlayedDominos.Count = 0 AndAlso mGameState.Round = 1 Then
@@ -1572,7 +1573,7 @@ Public Class CGame
                     AddPlayedDomino(ds, False)
                     Exit Sub
                 End If
-            ElseIf C Then
+            ElseIf droppedOnBoard Then
                 If mGameState.PlayedDominos.Count = 1 Then
                     d = mGameState.PlayedDominoLeft
                 Else
@@ -1689,7 +1690,7 @@ Public Class CGame
     ''' <remarks></remarks>
     Private Sub NextTurn()
 
-        Dim h As Boolean
+        Dim hasMatch As Boolean
 
         mGameState.PreviousPlayer.HasTurn = False
 
@@ -1708,20 +1709,20 @@ Public Class CGame
                 ' Both ends at -1 means an empty board, where any tile may open, so the match
                 ' check is skipped; a seat of another machine still waits for the server.
                 If mGameState.ValidMoveLeft <> mGameState.ValidMoveRight OrElse mGameState.ValidMoveLeft <> -1 Then
-                    h = False 'Looking for one domino that match any empty side of the board 
-                    For Each hs In mGameState.CurrentPlayer.Dominos
-                        With hs
+                    hasMatch = False 'Looking for one domino that match any empty side of the board 
+                    For Each d In mGameState.CurrentPlayer.Dominos
+                        With d
                             If .Value1 = mGameState.ValidMoveLeft OrElse _
                                 .Value1 = mGameState.ValidMoveRight OrElse _
                                 .Value2 = mGameState.ValidMoveLeft OrElse _
                                 .Value2 = mGameState.ValidMoveRight Then
 
-                                h = True
+                                hasMatch = True
                                 Exit For
                             End If
                         End With
                     Next
-                    If h Then
+                    If hasMatch Then
                         If mGameType <> GameTypes.Normal AndAlso mGameState.CurrentPlayer.ID <> mLoggedUser.ID Then WaitForPlayInfoFromServer()
                     Else
                         mGameState.CurrentPlayer.Message = "Tu pasas...." 'Doesn't have a match
@@ -1869,8 +1870,8 @@ Public Class CGame
     Public Sub GoBack()
         Dim playerPlayed As CPlayer
         Dim dominoPlayed, dominoFirst As CDomino
-        Dim mv As Integer
-        Dim ip As Integer
+        Dim highestIndex As Integer
+        Dim lastPosition As Integer
         Dim i As Integer
         Dim pd As New KeyValuePair(Of CDomino, CPlayer)
 
@@ -1932,16 +1933,16 @@ StartAgain:
             mGameState.ValidMoveLeft = -1
             mGameState.ValidMoveRight = -1
         Else
-            ' The last played tile is the one with the highest Index. mv starts at 0, so only
-            ' indexes above 0 are counted.
+            ' The last played tile is the one with the highest Index. highestIndex starts at 0, so
+            ' only indexes above 0 are counted.
             For i = 0 To mGameState.PlayedDominos.Count - 1
-                If mGameState.PlayedDominos(i).Key.Index > mv Then
-                    mv = mGameState.PlayedDominos(i).Key.Index
-                    ip = i
+                If mGameState.PlayedDominos(i).Key.Index > highestIndex Then
+                    highestIndex = mGameState.PlayedDominos(i).Key.Index
+                    lastPosition = i
 
                 End If
             Next
-            mGameState.LastPlayedIndex = ip
+            mGameState.LastPlayedIndex = lastPosition
             For i = 0 To mGameState.PlayedDominos.Count - 1
                 If mGameState.PlayedDominos(i).Key = dominoFirst Then
                     mGameState.FirstPlayedIndex = i
