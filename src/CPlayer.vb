@@ -404,9 +404,7 @@ Public Class CPlayer
             Return mShadowColor
         End Get
         Set(ByVal value As SolidBrush)
-            Dim oldColor As Color
-            oldColor = mShadowColor.Color
-            If oldColor.ToArgb <> value.Color.ToArgb Then
+            If mShadowColor.Color.ToArgb <> value.Color.ToArgb Then
                 mShadowColor.Dispose()
                 mShadowColor = value
                 mGame.ForceRender()
@@ -963,7 +961,7 @@ Public Class CPlayer
         Dim playerTeamIndex As Integer = mGame.GameState.TeamPlayerIndex
         Dim bestDifference As Integer = 0
         Dim bestPlay As New CGame.PlayedDominoDef
-        Dim bkStyle As Color = mDominos(0).BackColor
+        Dim handBackColor As Color = mDominos(0).BackColor
 
         Dim gsPLeft, gsPRight As CGame
 
@@ -1238,7 +1236,7 @@ Public Class CPlayer
                         With CDomino.GetDominoFromList(mDominos, d)
                             .Points = d.Points
                             .ScoreSide = d.ScoreSide
-                            .BackColor = bkStyle
+                            .BackColor = handBackColor
                         End With
 
                     End If
@@ -1276,7 +1274,7 @@ Public Class CPlayer
 
             ' recursionLevel is back to 0 here only for the outermost call.
             If IamPlaying AndAlso recursionLevel = 0 Then
-                FlashDomino(bestPlay.Domino, bkStyle, Color.Red)
+                FlashDomino(bestPlay.Domino, handBackColor, Color.Red)
             End If
 
         End If
@@ -1586,11 +1584,11 @@ Public Class CPlayer
     ''' Blocks the calling thread for about 700 ms: 100 ms, then six red/normal cycles of 100 ms
     ''' each.
     ''' </summary>
-    Private Shadows Sub FlashDomino(ByVal d As CDomino, ByVal c1 As Color, ByVal c2 As Color)
-        Dim conc As CDomino = Nothing
+    Private Sub FlashDomino(ByVal d As CDomino, ByVal c1 As Color, ByVal c2 As Color)
+        Dim handDomino As CDomino = Nothing
         For Each c As CDomino In mDominos
             If c = d Then
-                conc = c
+                handDomino = c
                 Exit For
             End If
         Next
@@ -1598,9 +1596,9 @@ Public Class CPlayer
         Thread.Sleep(100)
         For z As Integer = 0 To 5
             Thread.Sleep(50)
-            conc.BackColor = c2
+            handDomino.BackColor = c2
             Thread.Sleep(50)
-            conc.BackColor = c1
+            handDomino.BackColor = c1
         Next
     End Sub
 
@@ -1680,8 +1678,8 @@ Public Class CPlayer
         Return TestPlayer1.Index = TestPlayer2.Index
     End Operator
 
-    Public Shared Operator <>(ByVal TestPLayer1 As CPlayer, ByVal TestPlayer2 As CPlayer) As Boolean
-        Return Not TestPLayer1 = TestPlayer2
+    Public Shared Operator <>(ByVal TestPlayer1 As CPlayer, ByVal TestPlayer2 As CPlayer) As Boolean
+        Return Not TestPlayer1 = TestPlayer2
     End Operator
 
 #Region " IDisposable Support "
