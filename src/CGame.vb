@@ -1,5 +1,4 @@
 Imports System.Threading.Thread
-Imports System.Threading.AutoResetEvent
 Imports System.Math
 Imports System.Threading
 Imports System.Drawing.Imaging
