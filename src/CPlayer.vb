@@ -1585,13 +1585,7 @@ Public Class CPlayer
     ''' each.
     ''' </summary>
     Private Sub FlashDomino(ByVal d As CDomino, ByVal c1 As Color, ByVal c2 As Color)
-        Dim handDomino As CDomino = Nothing
-        For Each c As CDomino In mDominos
-            If c = d Then
-                handDomino = c
-                Exit For
-            End If
-        Next
+        Dim handDomino As CDomino = CDomino.GetDominoFromList(mDominos, d)
 
         Thread.Sleep(100)
         For z As Integer = 0 To 5
