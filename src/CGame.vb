@@ -1706,7 +1706,8 @@ Public Class CGame
 
             Case CPlayer.PlayerTypes.Human, CPlayer.PlayerTypes.Remote 'User points to a domino and the MouseUp handler is triggered
                 ' Both ends at -1 means an empty board, where any tile may open, so the match
-                ' check is skipped; a seat of another machine still waits for the server.
+                ' check is skipped and the seat plays as if it had a match.
+                hasMatch = True
                 If mGameState.ValidMoveLeft <> mGameState.ValidMoveRight OrElse mGameState.ValidMoveLeft <> -1 Then
                     hasMatch = False 'Looking for one domino that match any empty side of the board 
                     For Each d In mGameState.CurrentPlayer.Dominos
@@ -1721,15 +1722,13 @@ Public Class CGame
                             End If
                         End With
                     Next
-                    If hasMatch Then
-                        If mGameType <> GameTypes.Normal AndAlso mGameState.CurrentPlayer.ID <> mLoggedUser.ID Then WaitForPlayInfoFromServer()
-                    Else
-                        mGameState.CurrentPlayer.Message = "Tu pasas...." 'Doesn't have a match
-                        ' Having no matching tile is a pass: the loop is released without a play.
-                        evPlayerPlayed.Set()
-                    End If
-                ElseIf mGameType <> GameTypes.Normal AndAlso mGameState.CurrentPlayer.ID <> mLoggedUser.ID Then
-                    WaitForPlayInfoFromServer()
+                End If
+                If hasMatch Then
+                    If mGameType <> GameTypes.Normal AndAlso mGameState.CurrentPlayer.ID <> mLoggedUser.ID Then WaitForPlayInfoFromServer()
+                Else
+                    mGameState.CurrentPlayer.Message = "Tu pasas...." 'Doesn't have a match
+                    ' Having no matching tile is a pass: the loop is released without a play.
+                    evPlayerPlayed.Set()
                 End If
 
             Case Else
